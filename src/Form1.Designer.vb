@@ -67,7 +67,6 @@ Partial Public Class Form1
         Me.AutoScroll = True
         Me.ClientSize = New System.Drawing.Size(480, 536)
         Me.Controls.Add(Me.Label1)
-        Me.Enabled = False
         Me.Location = New System.Drawing.Point(0, 52)
         Me.Menu = Me.mainMenu1
         Me.Name = "Form1"

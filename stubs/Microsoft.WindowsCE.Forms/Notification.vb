@@ -1,0 +1,69 @@
+' Stand-in for the handheld's Microsoft.WindowsCE.Forms.Notification, which can't be had on this
+' desktop. It keeps the members that Form1 uses, and shows the notification in a small top-level
+' window: Caption as its title, Text as its body with each <br> as a line break.
+Namespace Microsoft.WindowsCE.Forms
+
+    Public Class Notification
+        Inherits System.ComponentModel.Component
+
+        Private window As Form
+        Private body As Label
+        Private WithEvents durationTimer As New Timer
+        Private textValue As String = ""
+        Private visibleValue As Boolean
+
+        Public Property Icon As Icon
+        Public Property Caption As String = ""
+        ''' <summary>Seconds the notification stays up before it hides by itself.</summary>
+        Public Property InitialDuration As Integer
+
+        Public Property Text As String
+            Get
+                Return textValue
+            End Get
+            Set(ByVal value As String)
+                textValue = value
+                If visibleValue Then ShowWindow()
+            End Set
+        End Property
+
+        Public Property Visible As Boolean
+            Get
+                Return visibleValue
+            End Get
+            Set(ByVal value As Boolean)
+                visibleValue = value
+                durationTimer.Enabled = False
+                If value Then
+                    ShowWindow()
+                    If InitialDuration > 0 Then
+                        durationTimer.Interval = InitialDuration * 1000
+                        durationTimer.Enabled = True
+                    End If
+                ElseIf window IsNot Nothing Then
+                    window.Hide()
+                End If
+            End Set
+        End Property
+
+        Private Sub ShowWindow()
+            If window Is Nothing Then
+                window = New Form With {.FormBorderStyle = FormBorderStyle.FixedToolWindow, .ShowInTaskbar = False,
+                                        .TopMost = True, .ClientSize = New Size(360, 80)}
+                body = New Label With {.Dock = DockStyle.Fill}
+                window.Controls.Add(body)
+            End If
+            window.Text = Caption
+            If Icon IsNot Nothing Then window.Icon = Icon
+            body.Text = textValue.Replace("<br>", Environment.NewLine)
+            window.Show()
+            ' The caller may block its own thread next, so the new text is painted at once.
+            window.Refresh()
+        End Sub
+
+        Private Sub durationTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles durationTimer.Tick
+            Visible = False
+        End Sub
+    End Class
+
+End Namespace
