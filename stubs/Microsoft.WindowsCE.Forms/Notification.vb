@@ -41,24 +41,31 @@ Namespace Microsoft.WindowsCE.Forms
                         durationTimer.Enabled = True
                     End If
                 ElseIf window IsNot Nothing Then
-                    window.Hide()
+                    window.Invoke(Sub() window.Hide())
                 End If
             End Set
         End Property
 
+        ' The window runs on a thread of its own, as the handheld's shell shows notifications apart
+        ' from the program, so it stays painted while the program's own thread is busy.
         Private Sub ShowWindow()
             If window Is Nothing Then
                 window = New Form With {.FormBorderStyle = FormBorderStyle.FixedToolWindow, .ShowInTaskbar = False,
                                         .TopMost = True, .ClientSize = New Size(360, 80)}
                 body = New Label With {.Dock = DockStyle.Fill}
                 window.Controls.Add(body)
+                Dim shown As New Threading.ManualResetEvent(False)
+                AddHandler window.Shown, Sub() shown.Set()
+                Dim loopThread As New Threading.Thread(Sub() Application.Run(window)) With {.IsBackground = True}
+                loopThread.Start()
+                shown.WaitOne()
             End If
-            window.Text = Caption
-            If Icon IsNot Nothing Then window.Icon = Icon
-            body.Text = textValue.Replace("<br>", Environment.NewLine)
-            window.Show()
-            ' The caller may block its own thread next, so the new text is painted at once.
-            window.Refresh()
+            window.Invoke(Sub()
+                              window.Text = Caption
+                              If Icon IsNot Nothing Then window.Icon = Icon
+                              body.Text = textValue.Replace("<br>", Environment.NewLine)
+                              window.Show()
+                          End Sub)
         End Sub
 
         Private Sub durationTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles durationTimer.Tick
