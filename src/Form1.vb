@@ -14,18 +14,18 @@ Imports System.Runtime.InteropServices
 Public Class Form1
 
     Dim asm As Assembly = System.Reflection.Assembly.GetExecutingAssembly
-    Dim stCurrentDir As String = Path.GetDirectoryName(asm.GetName().CodeBase) 'アプリケーションパス
+    Dim stCurrentDir As String = Path.GetDirectoryName(asm.Location) 'アプリケーションパス
     ''' <summary>
     ''' The settings file is the assembly's own path with ".config" appended.
     ''' </summary>
     Dim appConfigPath As String = asm.GetName().CodeBase & ".config"        '設定ファイルのパス
-    Public TmpDir As String = stCurrentDir & "\Tmp"  '一時ファイル保存ディレクトリ
-    Public Disconnecter As String = stCurrentDir & "\disconnect.exe"    '切断機能実行ファイルパス
-    Private RecvPath As String = TmpDir & "\recv.rss" 'サーバーから読み込んだXMLを文字列として一時的に保存するパス
+    Public TmpDir As String = Path.Combine(stCurrentDir, "Tmp")  '一時ファイル保存ディレクトリ
+    Public Disconnecter As String = Path.Combine(stCurrentDir, "disconnect.exe")    '切断機能実行ファイルパス
+    Private RecvPath As String = Path.Combine(TmpDir, "recv.rss") 'サーバーから読み込んだXMLを文字列として一時的に保存するパス
     Public doc As New XmlDocument    '一時保存先のXMLファイル
-    Public WIAPath1 As String = stCurrentDir & "\GetWInfo1.exe" '更新プログラムへのパス
-    Public WIAPath2 As String = stCurrentDir & "\GetWInfo2.exe" '更新プログラムへのパス
-    Public WIAPath3 As String = stCurrentDir & "\GetWInfo3.exe" '更新プログラムへのパス
+    Public WIAPath1 As String = Path.Combine(stCurrentDir, "GetWInfo1.exe") '更新プログラムへのパス
+    Public WIAPath2 As String = Path.Combine(stCurrentDir, "GetWInfo2.exe") '更新プログラムへのパス
+    Public WIAPath3 As String = Path.Combine(stCurrentDir, "GetWInfo3.exe") '更新プログラムへのパス
     Public strUpdateTime1 As String = Nothing  '更新時刻
     Public strUpdateTime2 As String = Nothing  '更新時刻
     Public strUpdateTime3 As String = Nothing  '更新時刻
@@ -178,7 +178,7 @@ Public Class Form1
                         ' Images are cached by file name alone, so two URLs ending in the same
                         ' name share one file. An existing file is never fetched again until the
                         ' age cleanup in Form1_Load removes it.
-                        If System.IO.File.Exists(TmpDir & "\" & image) Then
+                        If System.IO.File.Exists(Path.Combine(TmpDir, image)) Then
                             'すでに取得している場合は処理を継続する
                             GoTo image_Skip
                         End If
@@ -194,7 +194,7 @@ Public Class Form1
                             ' --------------------------------------------
                             Using objStream As Stream = rps.GetResponseStream()
                                 ' FileStream生成 ： ファイル作成モード
-                                Using fs As New FileStream(TmpDir & "\" & image, FileMode.Create)
+                                Using fs As New FileStream(Path.Combine(TmpDir, image), FileMode.Create)
                                     ' A bound of 1024 gives 1025 bytes. Only count bytes are
                                     ' written each pass, and the loop ends after the read that
                                     ' returns 0.
@@ -246,7 +246,7 @@ image_Skip:
                                         ' downloaded again on every run.
                                         Dim str As String = sr.ReadToEnd()
                                         'StreamWriterでオープン.
-                                        Using sw As StreamWriter = New StreamWriter(TmpDir & "\" & temp_ads2, False, System.Text.Encoding.GetEncoding(932))
+                                        Using sw As StreamWriter = New StreamWriter(Path.Combine(TmpDir, temp_ads2), False, System.Text.Encoding.GetEncoding(932))
                                             '書き込み
                                             sw.Write(str)
                                         End Using  'AutoDispose
