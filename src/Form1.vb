@@ -497,7 +497,7 @@ Friend Class PowerState
     <DllImport("coredll.dll", EntryPoint:="PowerPolicyNotify", CharSet:=CharSet.Unicode)> _
     Public Shared Function PowerPolicyNotify(ByVal dwMessage As Integer, ByVal dwData As Integer) As Boolean
     End Function
-    Public Declare Function SetSystemPowerState Lib "coredll.dll" (ByVal psState As String, ByVal StateFlags As Integer, ByVal Options As Integer) As Integer
+    Public Declare Function SetSystemPowerState Lib "coredll.dll" (<MarshalAs(UnmanagedType.LPWStr)> ByVal psState As String, ByVal StateFlags As Integer, ByVal Options As Integer) As Integer
 
     Enum PowerStateFlags As Integer
         POWER_STATE_ON = &H10000
