@@ -14,7 +14,7 @@ Imports System.Runtime.InteropServices
 Public Class Form1
 
     Dim asm As Assembly = System.Reflection.Assembly.GetExecutingAssembly
-    Dim stCurrentDir As String = Path.GetDirectoryName(asm.Location) 'アプリケーションパス
+    Dim stCurrentDir As String = Path.GetDirectoryName(New Uri(asm.GetName().CodeBase).LocalPath) 'アプリケーションパス
     ''' <summary>
     ''' The settings file is the assembly's own path with ".config" appended.
     ''' </summary>
