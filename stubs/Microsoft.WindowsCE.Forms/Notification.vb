@@ -51,7 +51,10 @@ Namespace Microsoft.WindowsCE.Forms
         Private Sub ShowWindow()
             If window Is Nothing Then
                 window = New Form With {.FormBorderStyle = FormBorderStyle.FixedToolWindow, .ShowInTaskbar = False,
-                                        .TopMost = True, .ClientSize = New Size(360, 80)}
+                                        .TopMost = True, .ClientSize = New Size(360, 80), .StartPosition = FormStartPosition.Manual}
+                ' Bottom right of the screen, clear of the program's own form.
+                Dim area = Screen.PrimaryScreen.WorkingArea
+                window.Location = New Point(area.Right - window.Width, area.Bottom - window.Height)
                 body = New Label With {.Dock = DockStyle.Fill}
                 window.Controls.Add(body)
                 Dim shown As New Threading.ManualResetEvent(False)
