@@ -2,7 +2,7 @@ Public Class StartTests
     <Fact>
     Public Sub StartShowsTheFormAndReadsEverySetting()
         Dim run As New ProgramRun()
-        Dim values = {"6:05", "13:40", "21:15", "False", "True", "False", "False", "False", "True", "True", "False", "5", "True", "True"}
+        Dim values = {"6:05", "13:40", "21:15", "True", "True", "True", "False", "True", "True", "True", "False", "5", "True", "True"}
         Dim keys = run.Settings.Keys.ToArray()
         For i = 0 To keys.Length - 1
             run.Settings(keys(i)) = values(i)
@@ -13,7 +13,7 @@ Public Class StartTests
         Assert.Equal("W+Info Agent の構成中です...", form.Controls("Label1").Text)
         Assert.Equal("中止", form.Menu.MenuItems(0).Text)
         Assert.Equal({"6:05", "13:40", "21:15"}, {form.strUpdateTime1, form.strUpdateTime2, form.strUpdateTime3})
-        Assert.Equal({False, True, False, False, False, True, True, False, True, True},
+        Assert.Equal({True, True, True, False, True, True, True, False, True, True},
                      {form.EnableUpdate1, form.EnableUpdate2, form.EnableUpdate3, form.UseNotification, form.WakeupDisplayPoweron,
                       form.NoImage, form.NoAds, form.AutoDisconnect, form.ProofManualUpdate, form.NoDateTimeID})
         Assert.Equal(5, form.DiskCacheLife)
