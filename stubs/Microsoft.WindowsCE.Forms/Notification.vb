@@ -50,7 +50,7 @@ Namespace Microsoft.WindowsCE.Forms
         ' from the program, so it stays painted while the program's own thread is busy.
         Private Sub ShowWindow()
             If window Is Nothing Then
-                window = New Form With {.FormBorderStyle = FormBorderStyle.FixedToolWindow, .ShowInTaskbar = False,
+                window = New Form With {.FormBorderStyle = FormBorderStyle.FixedToolWindow, .ControlBox = False, .ShowInTaskbar = False,
                                         .TopMost = True, .ClientSize = New Size(360, 80), .StartPosition = FormStartPosition.Manual}
                 ' Bottom right of the screen, clear of the program's own form.
                 Dim area = Screen.PrimaryScreen.WorkingArea
