@@ -65,7 +65,6 @@ Namespace Microsoft.WindowsCE.Forms
             End If
             window.Invoke(Sub()
                               window.Text = Caption
-                              If Icon IsNot Nothing Then window.Icon = Icon
                               body.Text = textValue.Replace("<br>", Environment.NewLine)
                               window.Show()
                           End Sub)
