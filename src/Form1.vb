@@ -200,11 +200,19 @@ Public Class Form1
                                     ' returns 0.
                                     Dim data(1024) As Byte
                                     Dim count As Integer = 0
-                                    Do
-                                        'ファイルに書き込む
-                                        count = objStream.Read(data, 0, data.Length)
-                                        fs.Write(data, 0, count)
-                                    Loop While Not count = 0
+                                    Try
+                                        Do
+                                            'ファイルに書き込む
+                                            count = objStream.Read(data, 0, data.Length)
+                                            fs.Write(data, 0, count)
+                                        Loop While Not count = 0
+                                    Catch
+                                        ' A download broken off midway leaves no part file that
+                                        ' later runs would take as already fetched.
+                                        fs.Close()
+                                        File.Delete(fs.Name)
+                                        Throw
+                                    End Try
                                 End Using
                             End Using
                         End Using

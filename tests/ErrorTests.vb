@@ -25,4 +25,26 @@ Public Class ErrorTests
         Assert.StartsWith("XMLの展開エラーです:", run.MessageBoxes(0))
         AssertRunWentOn(run)
     End Sub
+
+    <Fact>
+    Public Sub ImageBrokenOffMidwayLeavesNoFileThatLaterRunsWouldSkip()
+        ' This image server sends the first 1024 bytes of a chunked answer, then drops the connection.
+        Dim imageServer As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        imageServer.Start()
+        ThreadPool.QueueUserWorkItem(
+            Sub(state)
+                Using client = imageServer.AcceptTcpClient(), stream = client.GetStream()
+                    stream.Read(New Byte(4095) {}, 0, 4096)
+                    Dim answer = Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Transfer-Encoding: chunked" & vbCrLf & vbCrLf & "400" & vbCrLf & New String("x"c, 1024) & vbCrLf)
+                    stream.Write(answer, 0, answer.Length)
+                End Using
+            End Sub)
+        Dim run As New ProgramRun()
+        run.Served("/feed.rss") = Encoding.ASCII.GetBytes("<rss><channel><item><image><url>http://127.0.0.1:" & CType(imageServer.LocalEndpoint, IPEndPoint).Port & "/photo.bin</url></image></item></channel></rss>")
+        run.Start(run.BaseUrl & "feed.rss")
+        Assert.True(run.WaitFor(Function() run.MessageBoxes.Count > 0, 20))
+        Assert.StartsWith("ネットワークエラーです:", run.MessageBoxes(0))
+        Assert.False(File.Exists(Path.Combine(ProgramRun.TmpDir, "photo.bin")))
+        AssertRunWentOn(run)
+    End Sub
 End Class
