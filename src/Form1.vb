@@ -104,6 +104,7 @@ Public Class Form1
                 UpdateUrl = "http://rss1.feeds.example/rss1/rss.asp" '後方互換のために標準セッティング
             Else
                 UpdateUrl = reg.GetValue("PushUrl") 'PUSHが設定されたURLを格納
+                reg.Close()
             End If
 
             '_JHProductCode=○？終わりかもしれないのでラベルを除去する
