@@ -320,12 +320,11 @@ image_Skip:
 
         '次回のイベント登録へ
         Dim formats As String() = {"HH:mm", "H:mm"}  '設定可能なフォーマット（時刻と日付）
-        ' Every UpdateTime key must be present and in H:mm or HH:mm form, for example 7:05 or
-        ' 19:30. This applies even to disabled slots, because all three are parsed and nothing
-        ' here catches a parse failure.
-        UpdateTime1 = DateTime.ParseExact(strUpdateTime1, formats, Nothing, System.Globalization.DateTimeStyles.None)
-        UpdateTime2 = DateTime.ParseExact(strUpdateTime2, formats, Nothing, System.Globalization.DateTimeStyles.None)
-        UpdateTime3 = DateTime.ParseExact(strUpdateTime3, formats, Nothing, System.Globalization.DateTimeStyles.None)
+        ' The UpdateTime key of each enabled slot must be present and in H:mm or HH:mm form, for
+        ' example 7:05 or 19:30, as nothing here catches a parse failure. A disabled slot needs none.
+        If EnableUpdate1 = True Then UpdateTime1 = DateTime.ParseExact(strUpdateTime1, formats, Nothing, System.Globalization.DateTimeStyles.None)
+        If EnableUpdate2 = True Then UpdateTime2 = DateTime.ParseExact(strUpdateTime2, formats, Nothing, System.Globalization.DateTimeStyles.None)
+        If EnableUpdate3 = True Then UpdateTime3 = DateTime.ParseExact(strUpdateTime3, formats, Nothing, System.Globalization.DateTimeStyles.None)
 
         Dim WakeUpAppRun As New WakeUpRun()
         If EnableUpdate1 = True Then
@@ -434,15 +433,16 @@ Friend Class WakeUpRun
     ''' </summary>
     Private wakeuptime As SYSTEMTIME
     Public Declare Function CeRunAppAtTime Lib "coredll.dll" (ByVal AppName As String, ByRef ExecTime As SYSTEMTIME) As Boolean
+    Public Declare Function CeRunAppAtTime Lib "coredll.dll" (ByVal AppName As String, ByVal ExecTime As IntPtr) As Boolean
     '第2引数にwakeuptime渡し（参照渡し）
 
     Public Sub ScheduleApp(ByVal uPath As String, ByVal uDay As Integer, ByVal uHour As Integer, ByVal uMinute As Integer)
         NewDate = Now
         Dim TimeSa1 As Integer = uHour - NewDate.Hour
         Dim TimeSa2 As Integer = uMinute - NewDate.Minute
-        ' A target earlier than the current time moves to the next day. If the target equals the
-        ' current minute, no day is added, so the result falls one minute before now.
-        If TimeSa1 < 0 Or (TimeSa1 = 0 And TimeSa2 < 0) Then
+        ' A target no later than the next minute moves to the next day, so the registration, one
+        ' minute early, never falls on or before now.
+        If TimeSa1 * 60 + TimeSa2 <= 1 Then
             NewDate = DateAdd(DateInterval.Day, 1, NewDate)
         End If
         NewDate = DateAdd(DateInterval.Hour, TimeSa1, NewDate)
@@ -476,9 +476,9 @@ Friend Class WakeUpRun
     End Sub
     Public Sub CancelSchedule(ByVal uPath As String)
         Dim st As String = uPath
-        ' The same API called with no time clears the entry registered for uPath. The result is
-        ' not examined.
-        Dim result As Boolean = CeRunAppAtTime(st, Nothing)
+        ' The same API called with a null time clears the entry registered for uPath. The result
+        ' is not examined.
+        Dim result As Boolean = CeRunAppAtTime(st, IntPtr.Zero)
     End Sub
 End Class
 

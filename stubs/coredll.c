@@ -29,11 +29,10 @@ static void record(const char *format, ...)
     fclose(log);
 }
 
-/* A null or all-zero time clears the registration of appName. */
+/* A null time clears the registration of appName. */
 int CeRunAppAtTime(const char *appName, const SYSTEMTIME *t)
 {
-    static const SYSTEMTIME none;
-    if (!t || !memcmp(t, &none, sizeof none))
+    if (!t)
         record("CeRunAppAtTime %s cleared", appName);
     else
         record("CeRunAppAtTime %s %04d-%02d-%02d %02d:%02d:%02d", appName,

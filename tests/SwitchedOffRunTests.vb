@@ -15,6 +15,11 @@ Public Class SwitchedOffRun
         Next
         Settings("UseNotification") = "False"
         Settings("AutoDisconnect") = "False"
+        ' The next runs are registered about 44 s from here: slot 1 at that minute, slot 3 at the
+        ' one after, and slot 2, which is off, with no time at all.
+        Settings("UpdateTime1") = DateTime.Now.AddSeconds(44).ToString("H:mm")
+        Settings("UpdateTime3") = DateTime.Now.AddSeconds(104).ToString("H:mm")
+        Settings.Remove("UpdateTime2")
         Start(BaseUrl & "feed.rss")
         WaitForEnd()
     End Sub
@@ -47,5 +52,15 @@ Public Class SwitchedOffRunTests
     Public Sub WithoutDisplayWakeOrAutoDisconnectNeitherIsCalled()
         Assert.All(File.ReadAllLines(ProgramRun.ProgramFile("coredll.log")), Sub(line) Assert.StartsWith("CeRunAppAtTime", line))
         Assert.False(File.Exists(ProgramRun.ProgramFile("disconnect.log")))
+    End Sub
+
+    <Fact>
+    Public Sub NextRunsDueNowGoToTomorrowAndASlotThatIsOffNeedsNoTime()
+        Dim log = File.ReadAllLines(ProgramRun.ProgramFile("coredll.log"))
+        Assert.Equal(3, log.Length)
+        Assert.EndsWith("GetWInfo2.exe cleared", log(1))
+        For Each line In {log(0), log(2)}
+            Assert.InRange(DateTime.ParseExact(line.Substring(line.Length - 19), "yyyy-MM-dd HH:mm:ss", Nothing), DateTime.Now, DateTime.Now.AddDays(1))
+        Next
     End Sub
 End Class
