@@ -1,8 +1,9 @@
 ''' <summary>A failed download shows its message box, and the run goes on to the next runs.</summary>
 Public Class ErrorTests
 
-    Private Shared Sub AssertRunWentOn(ByVal run As ProgramRun)
+    Private Shared Sub AssertErrorShownAndRunWentOn(ByVal run As ProgramRun, ByVal message As String)
         Assert.True(run.WaitForEnd())
+        Assert.StartsWith(message, run.MessageBoxes.FirstOrDefault())
         Assert.Equal(3, File.ReadAllLines(ProgramRun.ProgramFile("coredll.log")).Length)
         Assert.True(File.Exists(ProgramRun.ProgramFile("disconnect.log")))
     End Sub
@@ -11,9 +12,7 @@ Public Class ErrorTests
     Public Sub UnreachableFeedShowsTheNetworkError()
         Dim run As New ProgramRun()
         run.Start("http://127.0.0.1:1/feed.rss")
-        Assert.True(run.WaitFor(Function() run.MessageBoxes.Count > 0, 20))
-        Assert.StartsWith("ネットワークエラーです:", run.MessageBoxes(0))
-        AssertRunWentOn(run)
+        AssertErrorShownAndRunWentOn(run, "ネットワークエラーです:")
     End Sub
 
     <Fact>
@@ -21,9 +20,7 @@ Public Class ErrorTests
         Dim run As New ProgramRun()
         run.Served("/feed.rss") = Encoding.ASCII.GetBytes("not a feed")
         run.Start(run.BaseUrl & "feed.rss")
-        Assert.True(run.WaitFor(Function() run.MessageBoxes.Count > 0, 20))
-        Assert.StartsWith("XMLの展開エラーです:", run.MessageBoxes(0))
-        AssertRunWentOn(run)
+        AssertErrorShownAndRunWentOn(run, "XMLの展開エラーです:")
     End Sub
 
     <Fact>
@@ -42,9 +39,7 @@ Public Class ErrorTests
         Dim run As New ProgramRun()
         run.Served("/feed.rss") = Encoding.ASCII.GetBytes("<rss><channel><item><image><url>http://127.0.0.1:" & CType(imageServer.LocalEndpoint, IPEndPoint).Port & "/photo.bin</url></image></item></channel></rss>")
         run.Start(run.BaseUrl & "feed.rss")
-        Assert.True(run.WaitFor(Function() run.MessageBoxes.Count > 0, 20))
-        Assert.StartsWith("ネットワークエラーです:", run.MessageBoxes(0))
+        AssertErrorShownAndRunWentOn(run, "ネットワークエラーです:")
         Assert.False(File.Exists(Path.Combine(ProgramRun.TmpDir, "photo.bin")))
-        AssertRunWentOn(run)
     End Sub
 End Class
