@@ -272,7 +272,7 @@ image_Skip:
                 '切断プログラムを実行する
                 Dim startInfo1 As New System.Diagnostics.ProcessStartInfo()
                 startInfo1.FileName = Disconnecter
-                Dim p1 As System.Diagnostics.Process = System.Diagnostics.Process.Start(startInfo1)
+                System.Diagnostics.Process.Start(startInfo1)
             End If
             MessageBox.Show("ネットワークエラーです:" & err.Message, "おしらせ", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
 
@@ -281,7 +281,7 @@ image_Skip:
                 '切断プログラムを実行する
                 Dim startInfo2 As New System.Diagnostics.ProcessStartInfo()
                 startInfo2.FileName = Disconnecter
-                Dim p2 As System.Diagnostics.Process = System.Diagnostics.Process.Start(startInfo2)
+                System.Diagnostics.Process.Start(startInfo2)
             End If
             MessageBox.Show("XMLの展開エラーです:" & err.Message, "おしらせ", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
 
@@ -290,7 +290,7 @@ image_Skip:
                 '切断プログラムを実行する
                 Dim startInfo3 As New System.Diagnostics.ProcessStartInfo()
                 startInfo3.FileName = Disconnecter
-                Dim p3 As System.Diagnostics.Process = System.Diagnostics.Process.Start(startInfo3)
+                System.Diagnostics.Process.Start(startInfo3)
             End If
             MessageBox.Show("エラーが発生しました：" & err.Message, "おしらせ", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
 
@@ -300,7 +300,7 @@ image_Skip:
             '切断プログラムを実行する
             Dim startInfo As New System.Diagnostics.ProcessStartInfo()
             startInfo.FileName = Disconnecter
-            Dim p As System.Diagnostics.Process = System.Diagnostics.Process.Start(startInfo)
+            System.Diagnostics.Process.Start(startInfo)
         End If
         ' Scheduling runs whether or not the download succeeded, so the next automatic runs are
         ' always re-registered.
@@ -355,7 +355,6 @@ image_Skip:
         Dim DocConf As New XmlDocument
         DocConf.Load(appConfigPath)
 
-        Dim cNode2 As XmlNode = DocConf.Item("configuration").Item("appSettings")
         For Each ChildNode As XmlNode In DocConf.Item("configuration").Item("appSettings")
             If ChildNode.Name = "add" Then
                 ' Every add element must carry a key attribute. Keys that are missing keep the
@@ -469,16 +468,14 @@ Friend Class WakeUpRun
         '予定したイベントが実際の現地時刻から１分経過していないと、１年後に同期しないと思われるため、
         '分を差し引いておく
         Dim result As Boolean = CeRunAppAtTime(uPath, wakeuptime)
-        If result Then
-        Else
+        If Not result Then
             MessageBox.Show("システムイベントの登録に失敗しました。")
         End If
     End Sub
     Public Sub CancelSchedule(ByVal uPath As String)
-        Dim st As String = uPath
         ' The same API called with a null time clears the entry registered for uPath. The result
         ' is not examined.
-        Dim result As Boolean = CeRunAppAtTime(st, IntPtr.Zero)
+        CeRunAppAtTime(uPath, IntPtr.Zero)
     End Sub
 End Class
 
@@ -523,14 +520,14 @@ Friend Class PowerState
 
     Sub PowerOn()
         '通知を有効にする。
-        Dim bltemporary As Boolean = PowerPolicyNotify(PPN_Message.PPN_UNATTENDEDMODE, 1)
+        PowerPolicyNotify(PPN_Message.PPN_UNATTENDEDMODE, 1)
         ' POWER_FORCE requests the on state at once, with no name given.
-        Dim lresult As Integer = SetSystemPowerState(Nothing, PowerStateFlags.POWER_STATE_ON, PowerRequirement.POWER_FORCE)
+        SetSystemPowerState(Nothing, PowerStateFlags.POWER_STATE_ON, PowerRequirement.POWER_FORCE)
     End Sub
     Sub SystemReset()
         '通知を有効にする。
-        Dim bltemporary As Boolean = PowerPolicyNotify(PPN_Message.PPN_UNATTENDEDMODE, 1)
-        Dim lresult As Integer = SetSystemPowerState(Nothing, PowerStateFlags.POWER_STATE_RESET, PowerRequirement.POWER_FORCE)
+        PowerPolicyNotify(PPN_Message.PPN_UNATTENDEDMODE, 1)
+        SetSystemPowerState(Nothing, PowerStateFlags.POWER_STATE_RESET, PowerRequirement.POWER_FORCE)
     End Sub
 
 End Class
