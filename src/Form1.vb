@@ -120,15 +120,15 @@ Public Class Form1
                 ' Each part under 10 gets a leading zero, so the ID is a four-digit year followed
                 ' by two digits each for month, day, hour and minute. That makes 12 digits in all.
                 Dim datetimeid = New String() {MyDateTime.Year.ToString(), MyDateTime.Month.ToString(), MyDateTime.Day.ToString(), MyDateTime.Hour.ToString(), MyDateTime.Minute.ToString()}
-                Dim date0 As String
-                Dim date1 As String = ""
-                For Each date0 In datetimeid
-                    If date0.Length = 1 Then
-                        date0 = "0" & date0
+                Dim idpart As String
+                Dim dateid As String = ""
+                For Each idpart In datetimeid
+                    If idpart.Length = 1 Then
+                        idpart = "0" & idpart
                     End If
-                    date1 = date1 & date0
+                    dateid = dateid & idpart
                 Next
-                UpdateUrl = UpdateUrl & "?ID=" & date1
+                UpdateUrl = UpdateUrl & "?ID=" & dateid
             End If
 
             '手動かどうか判別ラベルの追加
@@ -223,7 +223,7 @@ image_Skip:
             End If
 
             If NoAds = False Then
-                Dim temp_ads1 As String = Nothing
+                Dim ads_url As String = Nothing
                 Nodes = doc.SelectNodes("/rss/channel/item/enclosure")
                 For Each Node As XmlNode In Nodes  'For文でノードをループ
                     Dim attr_srh As XmlAttributeCollection = Node.Attributes
@@ -233,12 +233,12 @@ image_Skip:
                     For AttrCnt = 1 To Node.Attributes.Count
                         attr_ads = attr_srh.Item(AttrCnt - 1)
                         If attr_ads.Name = "url" And attr_ads.InnerText <> "" Then
-                            temp_ads1 = Uri.UnescapeDataString(attr_ads.InnerText)
+                            ads_url = Uri.UnescapeDataString(attr_ads.InnerText)
                             '広告ファイル名取得
-                            Dim temp_ads2 As String = Path.GetFileName(temp_ads1)
+                            Dim ads_file As String = Path.GetFileName(ads_url)
 
                             '広告ファイル取得
-                            Dim req As HttpWebRequest = WebRequest.Create(temp_ads1)
+                            Dim req As HttpWebRequest = WebRequest.Create(ads_url)
                             req.UserAgent = "FeedBase Middle"
                             ' 取得したファイルを引数にてGetResponseメソッドを実行
                             Using rps As WebResponse = req.GetResponse()
@@ -255,7 +255,7 @@ image_Skip:
                                         ' downloaded again on every run.
                                         Dim str As String = sr.ReadToEnd()
                                         'StreamWriterでオープン.
-                                        Using sw As StreamWriter = New StreamWriter(Path.Combine(TmpDir, temp_ads2), False, System.Text.Encoding.GetEncoding(932))
+                                        Using sw As StreamWriter = New StreamWriter(Path.Combine(TmpDir, ads_file), False, System.Text.Encoding.GetEncoding(932))
                                             '書き込み
                                             sw.Write(str)
                                         End Using  'AutoDispose
@@ -437,18 +437,18 @@ Friend Class WakeUpRun
 
     Public Sub ScheduleApp(ByVal uPath As String, ByVal uDay As Integer, ByVal uHour As Integer, ByVal uMinute As Integer)
         NewDate = Now
-        Dim TimeSa1 As Integer = uHour - NewDate.Hour
-        Dim TimeSa2 As Integer = uMinute - NewDate.Minute
+        Dim HourGap As Integer = uHour - NewDate.Hour
+        Dim MinuteGap As Integer = uMinute - NewDate.Minute
         ' A target no later than the next minute moves to the next day, so the registration, one
         ' minute early, never falls on or before now.
-        If TimeSa1 * 60 + TimeSa2 <= 1 Then
+        If HourGap * 60 + MinuteGap <= 1 Then
             NewDate = DateAdd(DateInterval.Day, 1, NewDate)
         End If
-        NewDate = DateAdd(DateInterval.Hour, TimeSa1, NewDate)
+        NewDate = DateAdd(DateInterval.Hour, HourGap, NewDate)
         ' The target is set one minute early. With the clock at 10:30 and a target of 9:15, the
         ' hour gap is -1, so a day is added first, then -1 hour and -16 minutes, giving 9:14
         ' tomorrow.
-        NewDate = DateAdd(DateInterval.Minute, TimeSa2 - 1, NewDate)
+        NewDate = DateAdd(DateInterval.Minute, MinuteGap - 1, NewDate)
         ' A uDay of 1 means the next occurrence, and larger values add uDay - 1 days. Form1 always
         ' passes 1.
         If uDay > 1 Then
