@@ -150,7 +150,7 @@ Public Class Form1
                     Using reader As New StreamReader(objStream, httpEncoding)
                         Dim str As String = reader.ReadToEnd()
                         'StreamWriterでオープン.
-                        Using sw As StreamWriter = New StreamWriter(RecvPath, False, System.Text.Encoding.GetEncoding(932))
+                        Using sw As StreamWriter = New StreamWriter(RecvPath, False, httpEncoding)
                             '書き込み
                             sw.Write(str)
                         End Using  'AutoDispose
@@ -255,7 +255,7 @@ image_Skip:
                                         ' downloaded again on every run.
                                         Dim str As String = sr.ReadToEnd()
                                         'StreamWriterでオープン.
-                                        Using sw As StreamWriter = New StreamWriter(Path.Combine(TmpDir, ads_file), False, System.Text.Encoding.GetEncoding(932))
+                                        Using sw As StreamWriter = New StreamWriter(Path.Combine(TmpDir, ads_file), False, httpEncoding)
                                             '書き込み
                                             sw.Write(str)
                                         End Using  'AutoDispose
