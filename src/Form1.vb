@@ -432,8 +432,8 @@ Friend Class WakeUpRun
     ''' </summary>
     Private wakeuptime As SYSTEMTIME
     Public Declare Function CeRunAppAtTime Lib "coredll.dll" (ByVal AppName As String, ByRef ExecTime As SYSTEMTIME) As Boolean
-    Public Declare Function CeRunAppAtTime Lib "coredll.dll" (ByVal AppName As String, ByVal ExecTime As IntPtr) As Boolean
     '第2引数にwakeuptime渡し（参照渡し）
+    Public Declare Function CeRunAppAtTime Lib "coredll.dll" (ByVal AppName As String, ByVal ExecTime As IntPtr) As Boolean
 
     Public Sub ScheduleApp(ByVal uPath As String, ByVal uDay As Integer, ByVal uHour As Integer, ByVal uMinute As Integer)
         NewDate = Now
